@@ -29,9 +29,9 @@ Public Class StartTests
             Assert.Equal(15000, key.GetValue("Interval"))
             Assert.Equal(0, key.GetValue("https"))
         End Using
-        OnUi(Sub() f.txbServer.Text = "127.0.0.1")
+        OnUi(Sub() f.txbServer.Text = "sqlhost")
         Using key = Registry.CurrentUser.OpenSubKey(KeyPath)
-            Assert.Equal("127.0.0.1", key.GetValue("SQLSvrName"))
+            Assert.Equal("sqlhost", key.GetValue("SQLSvrName"))
         End Using
     End Sub
 
