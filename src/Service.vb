@@ -240,7 +240,10 @@ Public Class Service
 #Region "Connected"
 
     Private Sub OnConnectionStateChange(ByVal sender As Object, ByVal e As StateChangeEventArgs)
-        FrmMain.LblConn.Text = e.CurrentState.ToString
+        ' Lookups run on the Web API's threads: the label is set on the open window, on its own thread.
+        For Each frm As FrmMain In Application.OpenForms.OfType(Of FrmMain)()
+            frm.BeginInvoke(Sub() frm.LblConn.Text = e.CurrentState.ToString)
+        Next
     End Sub
 
 #End Region

@@ -27,4 +27,17 @@ Module StandIn
         AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() server.Kill()
     End Sub
 
+    ''' <summary>
+    ''' Points the started program at the stand-in: 127.0.0.1 in the server box, then a connection test.
+    ''' </summary>
+    Public Sub Connect(f As ZentaNo.FrmMain)
+        Start()
+        WaitFor(Function() Not f.BgwTestConn.IsBusy)
+        OnUi(Sub()
+                 f.txbServer.Text = "127.0.0.1"
+                 f.BgwTestConn.RunWorkerAsync()
+             End Sub)
+        WaitFor(Function() ZentaNo.vars.bolConn AndAlso Not f.BgwTestConn.IsBusy)
+    End Sub
+
 End Module
