@@ -256,6 +256,7 @@ Public Class FrmMain
             regval = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\SJalsanix\GiftCard_WCF", True)
             ' Runs on every keystroke in txbServer and writes only SQLSvrName.
             regval.SetValue("SQLSvrName", strSQLServer)
+            regval.Close()
         Catch ex As Exception
             MsgBox("Error Saving Registry", MsgBoxStyle.Exclamation)
         End Try

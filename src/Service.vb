@@ -71,8 +71,8 @@ Public Class Service
         Dim tmpCad, strSQL As String
 
         ' The key is wrapped before matching, so "1234" becomes "161234   5". LIKE then matches
-        ' any SKU_INDEX that starts with it.
-        strCard = "16" & strCard & "   5"
+        ' any SKU_INDEX that starts with it. Wildcards in the key are bracketed to match only themselves.
+        strCard = "16" & strCard.Replace("[", "[[]").Replace("%", "[%]").Replace("_", "[_]") & "   5"
 
         ' CONVERT style 2 returns the bytes as hex without "0x", two characters per byte. The
         ' offsets below count characters, so each 8-character field is 4 bytes.

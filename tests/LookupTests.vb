@@ -31,6 +31,7 @@ Public Class LookupTests
         Dim f = Form()
         Connect(f)
         Assert.False(CBool(JObject.Parse([Get]("GiftCard/999"))("success")))
+        Assert.False(CBool(JObject.Parse([Get]("GiftCard/123_"))("success")))
 
         OnUi(Sub() f.Timer1.Stop())
         ZentaNo.vars.bolConn = False

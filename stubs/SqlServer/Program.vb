@@ -18,6 +18,7 @@ Module Program
 
     Sub Main(args As String())
         Dim script As String = If(args.Length > 0, args(0), Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SKU.sql"))
+        SqliteFunction.RegisterFunction(GetType(TSqlLike))
         db = New SqliteConnection("Data Source=:memory:")
         db.Open()
         Using cmd As New SqliteCommand(File.ReadAllText(script), db)
@@ -217,3 +218,34 @@ Module Program
     End Sub
 
 End Module
+
+''' <summary>
+''' SQL Server's LIKE in the place of SQLite's: % and _ as there, and [...] for one character of a
+''' set or range ([^...] for none of them), which is how a wildcard is matched as itself.
+''' </summary>
+<SqliteFunction(Name:="like", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Public Class TSqlLike
+    Inherits SqliteFunction
+
+    Public Overrides Function Invoke(args() As Object) As Object
+        Dim pattern As String = Convert.ToString(args(0))
+        Dim expression As New StringBuilder("^")
+        Dim i As Integer = 0
+        Do While i < pattern.Length
+            Dim close As Integer = If(pattern(i) = "["c, pattern.IndexOf("]"c, i + 2), -1)
+            If pattern(i) = "%"c Then
+                expression.Append(".*")
+            ElseIf pattern(i) = "_"c Then
+                expression.Append(".")
+            ElseIf close > 0 Then
+                expression.Append("[").Append(pattern.Substring(i + 1, close - i - 1).Replace("\", "\\").Replace("[", "\[")).Append("]")
+                i = close
+            Else
+                expression.Append(Regex.Escape(pattern(i)))
+            End If
+            i += 1
+        Loop
+        Return If(Regex.IsMatch(Convert.ToString(args(1)), expression.Append("$").ToString(), RegexOptions.IgnoreCase Or RegexOptions.Singleline), 1, 0)
+    End Function
+
+End Class
