@@ -232,7 +232,7 @@ Public Class TSqlLike
         Dim expression As New StringBuilder("^")
         Dim i As Integer = 0
         Do While i < pattern.Length
-            Dim close As Integer = If(pattern(i) = "["c, pattern.IndexOf("]"c, i + 2), -1)
+            Dim close As Integer = If(pattern(i) = "["c, pattern.IndexOf("]"c, Math.Min(i + 2, pattern.Length)), -1)
             If pattern(i) = "%"c Then
                 expression.Append(".*")
             ElseIf pattern(i) = "_"c Then
