@@ -240,7 +240,7 @@ Public Class FrmMain
 
             regDat = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\SJalsanix\GiftCard_WCF", True)
             ' Defaults: this machine's host name as SQL server, port 8000, 15 s interval, http.
-            regDat.SetValue("SQLSvrName", System.Net.Dns.GetHostName.ToString)
+            regDat.SetValue("SQLSvrName", System.Net.Dns.GetHostName)
             regDat.SetValue("Port", "8000")
             regDat.SetValue("Interval", 15000)
             regDat.SetValue("https", 0)

@@ -65,7 +65,6 @@ Public Class Service
 
         Dim idEstructura As idDataStructure = New idDataStructure
 
-        Dim forConnection As SqlConnection = New SqlConnection()
         Dim myData As New DataTable
         Dim myAdapter1 As SqlDataAdapter
         Dim tmpCad, strSQL As String
@@ -249,8 +248,6 @@ Public Class Service
 #End Region
 
     Public Sub AddLstLog(str)
-
-        Dim strLine As Object = Date.Now.ToString("dd/MM/yyyy HH:mm:ss:ffff") & "  >> /> : " & str
 
         vars.lstLog.Add(str)
 

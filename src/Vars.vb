@@ -27,9 +27,6 @@ Module VarsFunc
 
             Try
 
-                'convert reverse
-                tmpCad = Reverse(value)
-
                 'convert hex to uint32
                 value = value.PadRight(8, "0"c)
                 tmpCad = CStr((ReverseBytes(Convert.ToUInt32(value, 16), 4)))
